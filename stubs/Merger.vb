@@ -77,18 +77,16 @@ Namespace ceTe.DynamicPDF.Merger
             m_Pdf.Save(objStream)
             Dim latin1 = Text.Encoding.GetEncoding(28591)
             Dim pdf = latin1.GetString(objStream.ToArray())
-            If XmpMetadata IsNot Nothing Then
-                ' PDFsharp writes an XMP packet of its own as the last object before the xref table
-                ' (so no other offset moves); ours takes its place under the same object number.
-                Dim packet = latin1.GetString(XmpMetadata.GetPacket(PdfFormat))
-                Dim number = catalog.Elements.GetReference("/Metadata").ObjectNumber
-                Dim start = pdf.LastIndexOf(Chr(10) & number & " 0 obj") + 1
-                Dim xref = pdf.LastIndexOf(Chr(10) & "xref") + 1
-                Dim metadata = number & " 0 obj" & Chr(10) & "<</Type/Metadata/Subtype/XML/Length " & packet.Length & ">>" & Chr(10) &
-                               "stream" & Chr(10) & packet & Chr(10) & "endstream" & Chr(10) & "endobj" & Chr(10)
-                pdf = pdf.Substring(0, start) & metadata & pdf.Substring(xref, pdf.LastIndexOf("startxref") - xref) &
-                      "startxref" & Chr(10) & (start + metadata.Length) & Chr(10) & "%%EOF" & Chr(10)
-            End If
+            ' PDFsharp writes an XMP packet of its own as the last object before the xref table
+            ' (so no other offset moves); ours takes its place under the same object number.
+            Dim packet = latin1.GetString(XmpMetadata.GetPacket(PdfFormat))
+            Dim number = catalog.Elements.GetReference("/Metadata").ObjectNumber
+            Dim start = pdf.LastIndexOf(Chr(10) & number & " 0 obj") + 1
+            Dim xref = pdf.LastIndexOf(Chr(10) & "xref") + 1
+            Dim metadata = number & " 0 obj" & Chr(10) & "<</Type/Metadata/Subtype/XML/Length " & packet.Length & ">>" & Chr(10) &
+                           "stream" & Chr(10) & packet & Chr(10) & "endstream" & Chr(10) & "endobj" & Chr(10)
+            pdf = pdf.Substring(0, start) & metadata & pdf.Substring(xref, pdf.LastIndexOf("startxref") - xref) &
+                  "startxref" & Chr(10) & (start + metadata.Length) & Chr(10) & "%%EOF" & Chr(10)
             System.IO.File.WriteAllBytes(filePath, latin1.GetBytes(pdf))
         End Sub
 
