@@ -61,10 +61,10 @@ Public Class CustomXMPSchema
         ' Factur-X DocumentSummary
 
         objXMPwriter.BeginDescription("urn:factur-x:pdfa:CrossIndustryDocument:invoice:1p0#", "fx", "")
-        objXMPwriter.Draw("		<fx:DocumentType>" & m_DocumentType & "</fx:DocumentType>" & Chr(10))
-        objXMPwriter.Draw("		<fx:DocumentFileName>" & m_DocumentFileName & "</fx:DocumentFileName>" & Chr(10))
-        objXMPwriter.Draw("		<fx:Version>" & m_Version & "</fx:Version>" & Chr(10))
-        objXMPwriter.Draw("		<fx:ConformanceLevel>" & m_ConformanceLevel & "</fx:ConformanceLevel>" & Chr(10))
+        objXMPwriter.Draw("		<fx:DocumentType>" & Security.SecurityElement.Escape(m_DocumentType) & "</fx:DocumentType>" & Chr(10))
+        objXMPwriter.Draw("		<fx:DocumentFileName>" & Security.SecurityElement.Escape(m_DocumentFileName) & "</fx:DocumentFileName>" & Chr(10))
+        objXMPwriter.Draw("		<fx:Version>" & Security.SecurityElement.Escape(m_Version) & "</fx:Version>" & Chr(10))
+        objXMPwriter.Draw("		<fx:ConformanceLevel>" & Security.SecurityElement.Escape(m_ConformanceLevel) & "</fx:ConformanceLevel>" & Chr(10))
         objXMPwriter.EndDescription()
 
         ' Factur-X extension schema

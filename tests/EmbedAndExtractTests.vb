@@ -24,7 +24,7 @@ Public Class EmbedAndExtractTests
 
     <Fact>
     Public Sub EmbedXMLInPDF_AttachesTheXmlAndWritesFacturXMetadata()
-        Dim objCatalog = Embed("zugferd-invoice.xml", EmbedAndExtract.eConformanceLevel.BASIC_WL)
+        Dim objCatalog = Embed("Rechnung & Co <1>.xml", EmbedAndExtract.eConformanceLevel.BASIC_WL)
         Dim objSpec = objCatalog.Elements.GetArray("/AF").Elements.GetDictionary(0)
         Assert.Equal("/Alternative", objSpec.Elements.GetName("/AFRelationship"))
         Assert.Equal("/text/xml", objSpec.Elements.GetDictionary("/EF").Elements.GetDictionary("/F").Elements.GetName("/Subtype"))
@@ -32,7 +32,7 @@ Public Class EmbedAndExtractTests
         Assert.Contains("<pdfaid:part>3</pdfaid:part>", strXmp)
         Assert.Contains("<pdfaid:conformance>B</pdfaid:conformance>", strXmp)
         Assert.Contains("<fx:DocumentType>INVOICE</fx:DocumentType>", strXmp)
-        Assert.Contains("<fx:DocumentFileName>zugferd-invoice.xml</fx:DocumentFileName>", strXmp)
+        Assert.Contains("<fx:DocumentFileName>Rechnung &amp; Co &lt;1&gt;.xml</fx:DocumentFileName>", strXmp)
         Assert.Contains("<fx:Version>1.0</fx:Version>", strXmp)
         Assert.Contains("<fx:ConformanceLevel>BASIC WL</fx:ConformanceLevel>", strXmp)
     End Sub
