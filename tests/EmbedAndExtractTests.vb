@@ -17,7 +17,7 @@ Public Class EmbedAndExtractTests
         File.WriteAllText(m_Xml, "<?xml version=""1.0""?><Invoice>Größe 42</Invoice>")
     End Sub
 
-    Private Function Embed(Optional strName As String = "factur-x.xml", Optional intLevel As EmbedAndExtract.eConformanceLevel = 0) As PdfDictionary
+    Private Function Embed(Optional strName As String = "factur-x.xml", Optional intLevel As EmbedAndExtract.eConformanceLevel = EmbedAndExtract.eConformanceLevel.EXTENDED) As PdfDictionary
         Assert.True(m_Zugferd.EmbedXMLInPDF(Path.Combine(m_Folder, "blank.pdf"), m_Xml, m_Out, strName, "", intLevel))
         Return PdfReader.Open(m_Out, PdfDocumentOpenMode.Import).Internals.Catalog
     End Function
